@@ -102,7 +102,7 @@ namespace Shirase
             if (LatestProgress == FilledProgress) // 全チェック
             {
                 // ------ 告知日まで遡ったり今日から進めたり
-                DateTime date = Plan is IntervalPlan ip && ip.StartingDate == StartingType.Today
+                DateTime date = Plan is IntervalPlan ip && ip.StartingDate == StartingType.Achieved
                     ? DateTime.Today : Note.NotifyDate;
                 Cursor = Cursors.Wait;
                 DueDate = Plan.NextDate(date, false);
