@@ -1,8 +1,6 @@
 ' Stand-in for the Windows Script Host's COM shortcut objects (IWshRuntimeLibrary), which only
 ' Windows has. It keeps a shortcut as plain "Name=Value" lines, not as a real .lnk file, with only
 ' the members that SELVEDEX.StorageIO.Shortcut calls.
-Imports System.IO
-
 ''' <summary>
 ''' ショートカットを開くシェル
 ''' </summary>
