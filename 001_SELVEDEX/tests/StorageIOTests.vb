@@ -11,7 +11,7 @@ Public Class StorageIOTests
         Dim path = IO.Path.Combine(folder, "list.xml")
         Dim source As New List(Of String) From {"一", "二"}
         Try
-            StorageIO.UsefulXML.XmlSerializer(path, source)
+            StorageIO.UsefulXML.XmlSerializer(path, New List(Of String) From {"一", "二", "三"})
             Assert.Equal(0, CInt(IO.File.GetAttributes(path) And IO.FileAttributes.ReadOnly))
 
             StorageIO.UsefulXML.XmlSerializer(path, source, False, True)

@@ -5,8 +5,8 @@ Imports System.Runtime.InteropServices
 Namespace StorageIO
     Public Class UsefulXML
         ''' <summary>
-        ''' CreateText below overwrites an existing file, and fails if an earlier call with protect
-        ''' left it read-only.
+        ''' An existing file is opened and emptied below rather than re-created, since Windows refuses
+        ''' to re-create a hidden file; it fails if an earlier call with protect left it read-only.
         ''' </summary>
         Public Shared Sub XmlSerializer(Of T)(path As String, source As T, hide As Boolean, protect As Boolean)
             Dim fi As New FileInfo(path)
@@ -15,14 +15,15 @@ Namespace StorageIO
             Dim serializer As New XmlSerializer(source.[GetType]())
 
             '   ハンドルを使用する場合は適切に閉じる
-            Using sw As StreamWriter = fi.CreateText()
+            Using sw As New StreamWriter(fi.Open(FileMode.OpenOrCreate, FileAccess.Write))
+                sw.BaseStream.SetLength(0)
                 serializer.Serialize(sw, source)
             End Using
 
             '   xmlファイルは隠し属性と読み取り専用属性にする
             If hide Then If (fi.Attributes And FileAttributes.Hidden) = 0 Then fi.Attributes = fi.Attributes Or FileAttributes.Hidden
             ' Attributes are set only after the writer is closed, since a read-only flag before
-            ' the write would make CreateText fail.
+            ' the write would make the open fail.
             If protect Then If (fi.Attributes And FileAttributes.ReadOnly) = 0 Then fi.Attributes = fi.Attributes Or FileAttributes.ReadOnly
         End Sub
 
