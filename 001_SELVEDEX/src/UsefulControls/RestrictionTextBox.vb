@@ -23,8 +23,9 @@ Public Class RestrictionTextBox
     <Category("制限")> <Description("制限する文字を取得または設定します。")>
     Public Property RestrictionCharacters As New List(Of Char)
     ''' <summary>
-    ''' Set when PreviewTextInput has already checked the typed text, so the next TextChanged skips
-    ''' the full rescan and clears it.
+    ''' Set when PreviewTextInput has checked and let through the typed text, so the next
+    ''' TextChanged skips the full rescan and clears it. A rejected character brings no TextChanged,
+    ''' so it leaves the flag clear.
     ''' </summary>
     Private Inspected As Boolean = False
     Private Sub RestrictionTextBox_PreviewTextInput(sender As Object,
@@ -38,7 +39,7 @@ Public Class RestrictionTextBox
             ' mode.
             e.Handled = If(RestrictionMode = Restrict.Ban, including, Not including)
             '処理は済んでいるという旨を伝える
-            Inspected = True
+            Inspected = Not e.Handled
         End If
     End Sub
     Private Sub RestrictionTextBox_TextChanged(sender As Object, e As TextChangedEventArgs) Handles MyBase.TextChanged
