@@ -302,14 +302,14 @@ Namespace UsefulControls
         Private Sub InputArea_PreviewKeyDown(sender As Object, e As KeyEventArgs)
             Select Case e.Key
                 Case Key.PageDown, Key.Down
-                    UnholdUnDownKey(e.Key)
                     DecideValue()
+                    UnholdUnDownKey(e.Key)
                     ValueDecrement()
                     e.Handled = True
                     Return
                 Case Key.PageUp, Key.Up
-                    UnholdUnDownKey(e.Key)
                     DecideValue()
+                    UnholdUnDownKey(e.Key)
                     ValueIncrement()
                     e.Handled = True
                     Return
