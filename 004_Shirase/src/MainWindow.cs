@@ -95,9 +95,12 @@ namespace Shirase
             if (shimable)
             {
                 // In reminder mode, an empty board means nothing is due, so the window closes at
-                // once.
+                // once, with no sound, resume or timer.
                 if (Board.Children.Count == 0)
+                {
                     Close();
+                    return;
+                }
 
                 if (HiddenChapter.Count > 0)
                     Expose.Visibility = Visibility.Visible;
