@@ -135,7 +135,8 @@ namespace Shirase
             // Each visible sheet is either finished, repeated or updated. A failed write can set
             // e.Cancel, which stops the loop and keeps the window open.
             Cursor = Cursors.Wait;
-            Rest.Stop();
+            // Rest is still null when the constructor closes the window before creating it.
+            Rest?.Stop();
             Resume.Memorize(this);
 
             TaskbarItemInfo.ProgressValue = 0;
