@@ -2,7 +2,7 @@ namespace Paper.Basics
 {
     public class Information
     {
-        public const int ChaperNoDigits = 4;
+        public const int ChapterNoDigits = 4;
         /// <summary>
         /// This must agree with the four-digit prefix and the range check in
         /// FileAttendant.GetFileNames.

@@ -1,3 +1,4 @@
+using Paper.Basics;
 using System.IO;
 using System.Windows;
 using System.Windows.Controls;
@@ -24,7 +25,7 @@ namespace Paper
         /// Four single-character wildcards before the note name, so "????note.xml" matches
         /// "0007note.xml" and any other four-character prefix.
         /// </summary>
-        public static readonly string ChapterSearchPattern = string.Concat(new string('?', 4), BaseNameNote);
+        public static readonly string ChapterSearchPattern = string.Concat(new string('?', Information.ChapterNoDigits), BaseNameNote);
         #endregion
 
         #region Methods
@@ -44,7 +45,7 @@ namespace Paper
         {
             // Chapter numbers are written as four zero-padded digits, so 7 gives "0007"; the limit
             // of 1000 keeps every prefix that width.
-            if (chapterNo < 0 || chapterNo >= 1000)
+            if (chapterNo < 0 || chapterNo >= Information.MaxChapter)
                 throw new ArgumentOutOfRangeException(nameof(chapterNo));
             var prefix = chapterNo.ToString("D4");
             // The order memorandum, note, message is fixed; callers index into this array by
@@ -58,7 +59,7 @@ namespace Paper
 
         #region Flow Document Save/Load
 
-        #region Data fomratting
+        #region Data formatting
 
         /// <summary>
         /// Flow Documentの保存及び読込の方式に対する行。
