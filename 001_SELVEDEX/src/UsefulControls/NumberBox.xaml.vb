@@ -303,13 +303,13 @@ Namespace UsefulControls
             Select Case e.Key
                 Case Key.PageDown, Key.Down
                     DecideValue()
-                    UnholdUnDownKey(e.Key)
+                    UnholdUpDownKey(e.Key)
                     ValueDecrement()
                     e.Handled = True
                     Return
                 Case Key.PageUp, Key.Up
                     DecideValue()
-                    UnholdUnDownKey(e.Key)
+                    UnholdUpDownKey(e.Key)
                     ValueIncrement()
                     e.Handled = True
                     Return
@@ -366,7 +366,7 @@ Namespace UsefulControls
                 DecideValue()
                 ' Integer division by one notch (120). A delta of 240 steps twice, while a delta
                 ' under 120 gives 0 and changes nothing. The wheel never clears Hold.
-                Value += GetChageValue() * (e.Delta \ Mouse.MouseWheelDeltaForOneLine)
+                Value += GetChangeValue() * (e.Delta \ Mouse.MouseWheelDeltaForOneLine)
                 e.Handled = True
             End If
         End Sub
@@ -375,7 +375,7 @@ Namespace UsefulControls
         ''' Only a new key clears Hold, and key-up resets LastKey. Auto-repeat of the same key keeps
         ''' clamping at a limit, while a fresh press may wrap.
         ''' </summary>
-        Private Sub UnholdUnDownKey(key As Key)
+        Private Sub UnholdUpDownKey(key As Key)
             If key <> LastKey Then
                 Hold = False
                 LastKey = key
@@ -395,7 +395,7 @@ Namespace UsefulControls
         ''' Shift takes precedence: Shift or Shift+Ctrl gives LargeChange, Ctrl alone gives
         ''' LittleChange, and no modifier gives SmallChange.
         ''' </summary>
-        Private Function GetChageValue() As Decimal
+        Private Function GetChangeValue() As Decimal
             Dim NowKey = Keyboard.Modifiers
             Dim ShiftKey = (NowKey And ModifierKeys.Shift) <> 0
             Dim CtrlKey = (NowKey And ModifierKeys.Control) <> 0
@@ -508,7 +508,7 @@ Namespace UsefulControls
         ''' </summary>
         Public Sub ValueDecrement(Optional circulating As Boolean = False)
             If circulating Then Hold = False
-            Value -= GetChageValue()
+            Value -= GetChangeValue()
         End Sub
 
         ''' <summary>
@@ -516,7 +516,7 @@ Namespace UsefulControls
         ''' </summary>
         Public Sub ValueIncrement(Optional circulating As Boolean = False)
             If circulating Then Hold = False
-            Value += GetChageValue()
+            Value += GetChangeValue()
         End Sub
 
     End Class

@@ -33,10 +33,9 @@ Public Class ProfilePanel
     ''' <returns>シート</returns>
     Public Property Sheet As ProfileSheet
         Get
-            Dim context As Object = DataContext
             ' An unset DataContext comes back as an empty sheet with every member Nothing, since a
             ' structure cannot be Nothing.
-            Return If(context Is Nothing, Nothing, context)
+            Return DataContext
         End Get
         Set(value As ProfileSheet)
             ' The context holds a boxed copy, so editing a sheet read from Sheet changes nothing
