@@ -9,5 +9,5 @@ public partial class App : Application
     /// <summary>
     /// Recomputed on every read; the folder is neither created nor checked here.
     /// </summary>
-    public static string BinderPath => Path.Combine(SELVEDEX.My.Application.Info.DirectoryPath, @"binder");
+    public static string BinderPath => Path.Combine(SELVEDEX.My.Application.Info.DirectoryPath, FileAttendant.BinderName);
 }

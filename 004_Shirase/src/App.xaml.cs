@@ -4,6 +4,7 @@ using System.Configuration;
 using System.Windows;
 using System.Threading;
 using SELVEDEX;
+using Paper;
 
 namespace Shirase
 {
@@ -57,6 +58,6 @@ namespace Shirase
                 };
             }
         }
-        public static string BinderPath => Path.Combine(My.Application.Info.DirectoryPath, "binder");
+        public static string BinderPath => Path.Combine(My.Application.Info.DirectoryPath, FileAttendant.BinderName);
     }
 }

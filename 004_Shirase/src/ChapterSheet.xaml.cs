@@ -31,7 +31,7 @@ namespace Shirase
             catch (FormatException) { Mizuhiki.Visibility = Visibility.Hidden; }
 
             // tasks
-            int vector_ln = Math.Min(memo.Tasks.Count, 32);
+            int vector_ln = Math.Min(memo.Tasks.Count, Information.MaxTask);
             LatestProgress = note.TasksProgress;
             if (vector_ln > 0)
             {
@@ -214,7 +214,7 @@ namespace Shirase
                 { FileName = link.NavigateUri.ToString(), UseShellExecute = true });
                 e.Handled = true;
             }
-            catch (Exception ex) { MessageBox.Show("リンクの展開に失敗しました。\n\n詳細：\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error); }
+            catch (Exception ex) { MessageBox.Show("リンクの展開に失敗しました。\n\n詳細：\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error); }
         }
     }
     public class SheetEventArgs(int number) : EventArgs

@@ -11,6 +11,7 @@ using System.Windows.Shell;
 using System.Windows.Threading;
 using Microsoft.VisualBasic.FileIO;
 using Paper;
+using Paper.Basics;
 using SELVEDEX;
 using SELVEDEX.StorageIO;
 
@@ -36,7 +37,7 @@ namespace Shirase
             }
             catch (Exception ex)
             {
-                MessageBox.Show("用件保存フォルダを準備できません。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                MessageBox.Show("用件保存フォルダを準備できません。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                 Close();
             }
 
@@ -71,7 +72,7 @@ namespace Shirase
             string[] args = Environment.GetCommandLineArgs();
             foreach (string item in args)
             {
-                shimable |= item.Equals("/remind", StringComparison.OrdinalIgnoreCase);
+                shimable |= item.Equals(CommandLineOptions.Remind, StringComparison.OrdinalIgnoreCase);
             }
 
             TaskbarItemInfo.ProgressValue = 0;
@@ -87,7 +88,7 @@ namespace Shirase
                 TaskbarItemInfo.ProgressValue = ++curro / curri;
                 // Only names whose first four characters parse to a number below 1000 are loaded;
                 // this matches the 1000-sheet cap in AppendEnable.
-                if (int.TryParse(Path.GetFileName(chapNum)[..4], out int chapNum_) && chapNum_ < 1000)
+                if (int.TryParse(Path.GetFileName(chapNum)[..Information.ChapterNoDigits], out int chapNum_) && chapNum_ < Information.MaxChapter)
                     SheetPost(chapNum_, shimable);
             }
 
@@ -109,7 +110,7 @@ namespace Shirase
                 {
                     // An unset path becomes an empty string so that the constructor or Play throws
                     // and falls back to the system sound.
-                    SoundPlayer player = new(System.Configuration.ConfigurationManager.AppSettings["RemindingSoundPath"] ?? "");
+                    SoundPlayer player = new(System.Configuration.ConfigurationManager.AppSettings[App.ConfigKeyRemindingSound] ?? "");
                     player.Play();
                 }
                 catch (Exception)
@@ -119,7 +120,7 @@ namespace Shirase
             }
             AppendEnable();
 
-            string resumeSource = System.Configuration.ConfigurationManager.AppSettings["WinResumePath"];
+            string resumeSource = System.Configuration.ConfigurationManager.AppSettings[App.ConfigKeyWinResume];
             // A blank setting disables resume; otherwise a relative path is fixed against the
             // current directory here.
             Resume.WindowResumePath = string.IsNullOrWhiteSpace(resumeSource) ? null : Path.GetFullPath(resumeSource);
@@ -240,7 +241,7 @@ namespace Shirase
             }
             // Returns true only when files failed and the user chose Yes, meaning retry or cancel
             // the exit.
-            return errorFiles.Count > 0 && MessageBox.Show("削除できない用件ファイルがありました。\n" + post + "しますか？\n\n" + string.Join("\n\n", errorFiles), "報勢家の一大事", MessageBoxButton.YesNo, MessageBoxImage.Error) == MessageBoxResult.Yes;
+            return errorFiles.Count > 0 && MessageBox.Show("削除できない用件ファイルがありました。\n" + post + "しますか？\n\n" + string.Join("\n\n", errorFiles), Information.CaptionSerious, MessageBoxButton.YesNo, MessageBoxImage.Error) == MessageBoxResult.Yes;
         }
 
         /// <summary>
@@ -261,7 +262,7 @@ namespace Shirase
             }
             catch (Exception ex)
             {
-                return MessageBox.Show($"作業事項に書き込めません。\n終了を中断しますか？\n\n対象：\n\"{Path.GetFileName(noteName)}\"\n\n詳細：\n{ex.Message}", "報勢家の一大事", MessageBoxButton.YesNo, MessageBoxImage.Error) == MessageBoxResult.Yes;
+                return MessageBox.Show($"作業事項に書き込めません。\n終了を中断しますか？\n\n対象：\n\"{Path.GetFileName(noteName)}\"\n\n詳細：\n{ex.Message}", Information.CaptionSerious, MessageBoxButton.YesNo, MessageBoxImage.Error) == MessageBoxResult.Yes;
             }
         }
 
@@ -342,7 +343,7 @@ namespace Shirase
         /// <summary>
         /// Enable the append button.
         /// </summary>
-        private void AppendEnable() => Append.IsEnabled = Board.Children.Count < 1000;
+        private void AppendEnable() => Append.IsEnabled = Board.Children.Count < Information.MaxChapter;
 
         private async void ChapterEdit(int number)
         {
@@ -354,16 +355,16 @@ namespace Shirase
                 List<string> arguments = new();
                 // -1 asks the editor for a new chapter, so no /chapter argument is passed.
                 if (number > -1)
-                    arguments.Add($"{"/chapter="}{number}");
-                string path = System.Configuration.ConfigurationManager.AppSettings["ChapterEditorPath"] ?? @"..\Kotozuke.exe";
+                    arguments.Add($"{CommandLineOptions.Chapter}{number}");
+                string path = System.Configuration.ConfigurationManager.AppSettings[App.ConfigKeyChapterEditor] ?? @"..\Kotozuke.exe";
                 string join = string.Join(' ', arguments);
                 using System.Diagnostics.Process process = System.Diagnostics.Process.Start(path, join);
                 await process.WaitForExitAsync();
-                newly = process.ExitCode - 1;
+                newly = process.ExitCode - Information.ExitCodeComplement;
             }
             catch (Exception ex)
             {
-                MessageBox.Show("言付けを開けません。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                MessageBox.Show("言付けを開けません。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
             }
 
             if (newly > -1)

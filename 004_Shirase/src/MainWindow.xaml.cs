@@ -7,6 +7,7 @@ using System.Windows.Media.Imaging;
 using SELVEDEX;
 using SELVEDEX.StorageIO;
 using Paper;
+using Paper.Basics;
 using System.Windows.Threading;
 
 namespace Shirase
@@ -72,7 +73,7 @@ namespace Shirase
                     if (string.IsNullOrEmpty(link.TargetPath))
                     {
                         verb = "作成";
-                        link.Create(target, "/remind", null, "", 1, "告知モードで起動します。", null);
+                        link.Create(target, CommandLineOptions.Remind, null, "", 1, "告知モードで起動します。", null);
                     }
                     else if (link.TargetPath == target)
                     {
@@ -81,12 +82,12 @@ namespace Shirase
                     }
                     else
                     {
-                        _ = MessageBox.Show($"スタートアップに登録されているショートカットは、本アプリケーションのものではありません。\n削除を中止します。\n\n他のアプリケーションと名前が重複している可能性が有ります。\n[ショートカット]\n\"{desktop}\"\n[リンク先]\n\"{link.TargetPath}\"", "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Warning);
+                        _ = MessageBox.Show($"スタートアップに登録されているショートカットは、本アプリケーションのものではありません。\n削除を中止します。\n\n他のアプリケーションと名前が重複している可能性が有ります。\n[ショートカット]\n\"{desktop}\"\n[リンク先]\n\"{link.TargetPath}\"", Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Warning);
                     }
                 }
                 catch (Exception ex)
                 {
-                    _ = MessageBox.Show("ショートカットの" + verb + "に失敗しました。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                    _ = MessageBox.Show("ショートカットの" + verb + "に失敗しました。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                 }
             }
         }
@@ -97,7 +98,7 @@ namespace Shirase
             Uri referLink;
             try
             {
-                string referPath = ConfigurationManager.AppSettings["ReferPath"];
+                string referPath = ConfigurationManager.AppSettings[App.ConfigKeyRefer];
                 // A value that is not an absolute URI but is a non-blank, valid path is turned
                 // into a full file URI. An invalid value leaves referLink null or unchanged.
                 _ = !Uri.TryCreate(referPath, UriKind.Absolute, out referLink) && !string.IsNullOrWhiteSpace(referPath) && referPath.IndexOfAny(Path.GetInvalidPathChars()) == -1
@@ -106,7 +107,7 @@ namespace Shirase
             }
             catch (Exception ex)
             {
-                MessageBox.Show("参照先のパスが不正です。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                MessageBox.Show("参照先のパスが不正です。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                 referLink = null;
             }
             new AboutWindow(icon, My.Application.Info.Title, My.Application.Info.Version, My.Application.Info.Copyright, My.Application.Info.CompanyName, referLink, System.Windows.Controls.Orientation.Vertical).ShowDialog(this);
@@ -152,7 +153,7 @@ namespace Shirase
                     }
                     catch (Exception ex)
                     {
-                        _ = MessageBox.Show("Windowの状態を保存できません。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                        _ = MessageBox.Show("Windowの状態を保存できません。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                     }
                 }
             }
@@ -184,7 +185,7 @@ namespace Shirase
                 }
                 catch (Exception ex)
                 {
-                    _ = MessageBox.Show("Windowの状態を復元できません。\n\n" + ex.Message, "報勢家の一大事", MessageBoxButton.OK, MessageBoxImage.Error);
+                    _ = MessageBox.Show("Windowの状態を復元できません。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                 }
             return set;
         }
