@@ -31,14 +31,14 @@ namespace Shirase
             catch (FormatException) { Mizuhiki.Visibility = Visibility.Hidden; }
 
             // tasks
-            int vector_ln = Math.Min(memo.Tasks.Count, Information.MaxTask);
+            int taskCount = Math.Min(memo.Tasks.Count, Information.MaxTask);
             LatestProgress = note.TasksProgress;
-            if (vector_ln > 0)
+            if (taskCount > 0)
             {
                 // A full mask has one bit per task; with 3 tasks it is 2^3 - 1 = 7 (binary 111).
                 // At most 32 tasks fit because the mask is a uint.
-                FilledProgress = (uint)(Math.Pow(2, vector_ln) - 1);
-                for (int i = 0; i < vector_ln; i++)
+                FilledProgress = (uint)(Math.Pow(2, taskCount) - 1);
+                for (int i = 0; i < taskCount; i++)
                 {
                     uint flag = 1U << i;
                     CheckBox task = new() {

@@ -68,11 +68,11 @@ namespace Shirase
         private void Window_Loaded(object sender, RoutedEventArgs e)
         {
             Title = My.Application.Info.Title;
-            bool shimable = false;
+            bool remindMode = false;
             string[] args = Environment.GetCommandLineArgs();
             foreach (string item in args)
             {
-                shimable |= item.Equals(CommandLineOptions.Remind, StringComparison.OrdinalIgnoreCase);
+                remindMode |= item.Equals(CommandLineOptions.Remind, StringComparison.OrdinalIgnoreCase);
             }
 
             TaskbarItemInfo.ProgressValue = 0;
@@ -80,20 +80,20 @@ namespace Shirase
             // Chapter files are looked up relative to the current directory, not to
             // App.BinderPath.
             var chapters = Directory.EnumerateFiles(@".\", FileAttendant.ChapterSearchPattern);
-            double curri = chapters.Count(), curro = 0;
-            foreach (string chapNum in chapters)
+            double total = chapters.Count(), loaded = 0;
+            foreach (string chapterFile in chapters)
             {
                 // Progress runs from 1/n to n/n, so with 4 files it shows 0.25, 0.5, 0.75 and then
                 // 1.0.
-                TaskbarItemInfo.ProgressValue = ++curro / curri;
+                TaskbarItemInfo.ProgressValue = ++loaded / total;
                 // Only names whose first four characters parse to a number below 1000 are loaded;
                 // this matches the 1000-sheet cap in AppendEnable.
-                if (int.TryParse(Path.GetFileName(chapNum)[..Information.ChapterNoDigits], out int chapNum_) && chapNum_ < Information.MaxChapter)
-                    SheetPost(chapNum_, shimable);
+                if (int.TryParse(Path.GetFileName(chapterFile)[..Information.ChapterNoDigits], out int number) && number < Information.MaxChapter)
+                    SheetPost(number, remindMode);
             }
 
             TaskbarItemInfo.ProgressState = TaskbarItemProgressState.None;
-            if (shimable)
+            if (remindMode)
             {
                 // In reminder mode, an empty board means nothing is due, so the window closes at
                 // once, with no sound, resume or timer.
@@ -163,13 +163,13 @@ namespace Shirase
                             sheet.Note.Achievements = sheet.Note.Achievements < int.MaxValue
                                 ? sheet.Note.Achievements + 1
                                 : 0;
-                            e.Cancel = NoteRewite(sheet.Number, sheet.Note);
+                            e.Cancel = NoteRewrite(sheet.Number, sheet.Note);
                         }
                     }
                     else if (sheet.LatestProgress != sheet.Note.TasksProgress)
                     {
                         sheet.Note.TasksProgress = sheet.LatestProgress;
-                        e.Cancel = NoteRewite(sheet.Number, sheet.Note);
+                        e.Cancel = NoteRewrite(sheet.Number, sheet.Note);
                     }
 
                     if (e.Cancel) break;
@@ -187,13 +187,13 @@ namespace Shirase
         {
             Cursor = Cursors.Wait;
             TaskbarItemInfo.ProgressState = TaskbarItemProgressState.Indeterminate;
-            double curri = HiddenChapter.Count;
+            double total = HiddenChapter.Count;
             while (HiddenChapter.Count > 0)
             {
                 int num = HiddenChapter.Dequeue();
                 // Progress is (total - remaining) / total; with 3 hidden sheets it goes 1/3, 2/3,
                 // 1.
-                TaskbarItemInfo.ProgressValue = (curri - HiddenChapter.Count) / curri;
+                TaskbarItemInfo.ProgressValue = (total - HiddenChapter.Count) / total;
                 // SheetPost is passed false so the sheet is posted and not queued again.
                 SheetPost(num, false);
             }
@@ -250,7 +250,7 @@ namespace Shirase
         /// <param name="number">Target work header number.</param>
         /// <param name="note">Target work valued data.</param>
         /// <returns>False if writing was successful.</returns>
-        private static bool NoteRewite(int number, Note note)
+        private static bool NoteRewrite(int number, Note note)
         {
             // Index 1 of GetFileNames is the Note file; index 0 is the Memorandum and index 2 is
             // the message document.

@@ -32,7 +32,7 @@ namespace Shirase
         private void Hamburger_Opened(object sender, RoutedEventArgs e)
         {
             // The menu item is disabled when no startup shortcut path is available.
-            if (App.StartupShortcutPath is not string desktop)
+            if (App.StartupShortcutPath is not string shortcutPath)
             {
                 WakeRemind.IsEnabled = false;
             }
@@ -41,7 +41,7 @@ namespace Shirase
                 WakeRemind.IsEnabled = true;
                 // A checked item means the shortcut file already exists, so the next click removes
                 // it.
-                if (File.Exists(desktop))
+                if (File.Exists(shortcutPath))
                 {
                     WakeRemind.IsChecked = true;
                     WakeRemind.ToolTip = "スタートアップ フォルダからショートカットを削除します。";
@@ -59,15 +59,15 @@ namespace Shirase
         /// </summary>
         private void WakeRemind_Click(object sender, RoutedEventArgs e)
         {
-            string desktop = App.StartupShortcutPath;
+            string shortcutPath = App.StartupShortcutPath;
             // Points at the .exe, since the assembly location can be a different file type.
             string target = Path.ChangeExtension(My.Application.Info.Location, ".exe");
-            if (desktop != null)
+            if (shortcutPath != null)
             {
                 string verb = "";
                 try
                 {
-                    using Shortcut link = new(desktop);
+                    using Shortcut link = new(shortcutPath);
                     // An empty target means the shortcut does not exist yet, so it is created to
                     // start in /remind mode.
                     if (string.IsNullOrEmpty(link.TargetPath))
@@ -78,11 +78,11 @@ namespace Shirase
                     else if (link.TargetPath == target)
                     {
                         verb = "削除";
-                        File.Delete(desktop);
+                        File.Delete(shortcutPath);
                     }
                     else
                     {
-                        _ = MessageBox.Show($"スタートアップに登録されているショートカットは、本アプリケーションのものではありません。\n削除を中止します。\n\n他のアプリケーションと名前が重複している可能性が有ります。\n[ショートカット]\n\"{desktop}\"\n[リンク先]\n\"{link.TargetPath}\"", Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Warning);
+                        _ = MessageBox.Show($"スタートアップに登録されているショートカットは、本アプリケーションのものではありません。\n削除を中止します。\n\n他のアプリケーションと名前が重複している可能性が有ります。\n[ショートカット]\n\"{shortcutPath}\"\n[リンク先]\n\"{link.TargetPath}\"", Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Warning);
                     }
                 }
                 catch (Exception ex)
