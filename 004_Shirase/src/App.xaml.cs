@@ -51,11 +51,9 @@ namespace Shirase
                 // A blank or missing StartupName yields null, which leaves no startup shortcut
                 // path; otherwise the trimmed name is given a .lnk extension in the user's Startup
                 // folder.
-                return (string.IsNullOrWhiteSpace(name)) switch
-                {
-                    false => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Startup), Path.ChangeExtension(name.Trim(), ".lnk")),
-                    _ => null,
-                };
+                return string.IsNullOrWhiteSpace(name)
+                    ? null
+                    : Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Startup), Path.ChangeExtension(name.Trim(), ".lnk"));
             }
         }
         public static string BinderPath => Path.Combine(My.Application.Info.DirectoryPath, FileAttendant.BinderName);

@@ -156,9 +156,8 @@ namespace Shirase
 
         public void DateCheck()
         {
-            object datacontext = Notify.DataContext;
             // 告知日
-            if (datacontext is DateTime notify)
+            if (Notify.DataContext is DateTime notify)
             {
                 // OncePlan is exempt from the range check; other plans need a notify date strictly
                 // inside the calendar before any colouring.

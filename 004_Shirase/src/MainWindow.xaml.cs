@@ -101,16 +101,15 @@ namespace Shirase
                 string referPath = ConfigurationManager.AppSettings[App.ConfigKeyRefer];
                 // A value that is not an absolute URI but is a non-blank, valid path is turned
                 // into a full file URI. An invalid value leaves referLink null or unchanged.
-                _ = !Uri.TryCreate(referPath, UriKind.Absolute, out referLink) && !string.IsNullOrWhiteSpace(referPath) && referPath.IndexOfAny(Path.GetInvalidPathChars()) == -1
-                    ? referLink = new(Path.GetFullPath(referPath))
-                    : referLink;
+                if (!Uri.TryCreate(referPath, UriKind.Absolute, out referLink) && !string.IsNullOrWhiteSpace(referPath) && referPath.IndexOfAny(Path.GetInvalidPathChars()) == -1)
+                    referLink = new(Path.GetFullPath(referPath));
             }
             catch (Exception ex)
             {
                 MessageBox.Show("参照先のパスが不正です。\n\n" + ex.Message, Information.CaptionSerious, MessageBoxButton.OK, MessageBoxImage.Error);
                 referLink = null;
             }
-            new AboutWindow(icon, My.Application.Info.Title, My.Application.Info.Version, My.Application.Info.Copyright, My.Application.Info.CompanyName, referLink, System.Windows.Controls.Orientation.Vertical).ShowDialog(this);
+            new AboutWindow(icon, My.Application.Info.Title, My.Application.Info.Version, My.Application.Info.Copyright, My.Application.Info.CompanyName, referLink, Orientation.Vertical).ShowDialog(this);
         }
 
         private void Quit_Click(object sender, RoutedEventArgs e) => Close();
